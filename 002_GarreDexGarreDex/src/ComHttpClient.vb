@@ -79,7 +79,7 @@ Public Class ComHttpClient
 
     ''' <summary>
     ''' Proxy settings only take effect through a new handler, so the client is rebuilt. Headers
-    ''' added with SetHeader are lost, and callers pass the timeout to keep.
+    ''' added with SetHeader carry over, and callers pass the timeout to keep.
     ''' </summary>
     Private Sub RecreateHttpClient(timeout As TimeSpan)
         Dim handler As New HttpClientHandler()
@@ -107,7 +107,13 @@ Public Class ComHttpClient
 
         ' The old client is disposed only after the new one is built, so currentClient is
         ' never Nothing.
-        If currentClient IsNot Nothing Then currentClient.Dispose()
+        If currentClient IsNot Nothing Then
+            For Each header In currentClient.DefaultRequestHeaders
+                client.DefaultRequestHeaders.Remove(header.Key)
+                client.DefaultRequestHeaders.TryAddWithoutValidation(header.Key, header.Value)
+            Next
+            currentClient.Dispose()
+        End If
         currentClient = client
         ' Must follow the current client, or SetHeader would write to the disposed client's
         ' headers.
@@ -121,13 +127,16 @@ Public Class ComHttpClient
         End Get
         Set(value As Integer)
             If value <= 0 Then Throw New ArgumentOutOfRangeException(NameOf(value), "Timeout must be > 0.")
-            currentClient.Timeout = TimeSpan.FromSeconds(value)
+            ' A client that has sent a request refuses a new Timeout, so it is rebuilt.
+            RecreateHttpClient(TimeSpan.FromSeconds(value))
         End Set
     End Property
 
     Public Sub SetHeader(name As String, value As String) Implements IHttpClient.SetHeader
         If String.IsNullOrWhiteSpace(name) Then Throw New ArgumentException("Header name required.", NameOf(name))
         Try
+            ' Setting a name again replaces the earlier value.
+            defaultHeaders.Remove(name)
             ' Returns False for names that cannot be request headers, for example content
             ' headers such as Content-Type.
             If Not defaultHeaders.TryAddWithoutValidation(name, value) Then
@@ -141,8 +150,8 @@ Public Class ComHttpClient
     End Sub
 
     Public Sub ClearHeaders() Implements IHttpClient.ClearHeaders
-        ' Rebuilding is the only way to drop custom headers. The timeout and proxy stay, and
-        ' the User-Agent is restored.
+        ' The timeout and proxy stay, and the rebuilt client restores the User-Agent.
+        defaultHeaders.Clear()
         RecreateHttpClient(currentClient.Timeout)
     End Sub
 
