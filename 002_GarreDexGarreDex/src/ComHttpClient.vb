@@ -43,14 +43,18 @@ Public Class ComHttpClient
     ''' setting stays.
     ''' </summary>
     Private Shared Sub ConfigureSecurityProtocol()
-        'Tls13 | Tls12 | Tls11 | Tls, then Tls12 | Tls11 | Tls, then Tls11 | Tls, then Tls
-        Dim protocols As Integer() = New Integer() {16320, 4032, 960, 192}
+        Dim protocols As SecurityProtocolType() = New SecurityProtocolType() {
+            SecurityProtocolType.Tls13 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls,
+            SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls,
+            SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls,
+            SecurityProtocolType.Tls
+        }
 
         For Each protocolValue In protocols
             Try
                 ' ServicePointManager.SecurityProtocol is process-wide, so this also affects
                 ' other code in the host process.
-                ServicePointManager.SecurityProtocol = CType(protocolValue, SecurityProtocolType)
+                ServicePointManager.SecurityProtocol = protocolValue
                 Exit For
             Catch
                 'Try the next lower combination
@@ -182,7 +186,7 @@ Public Class ComHttpClient
     End Sub
 
     Private Function ExecuteGet(url As String) As HttpResponseMessage
-        Dim request As New HttpRequestMessage(HttpMethod.[Get], url)
+        Dim request As New HttpRequestMessage(HttpMethod.Get, url)
         request.Headers.Accept.Clear()
         request.Headers.Accept.ParseAdd("*/*")
         ' Blocks until the whole response is read, so COM callers get a synchronous call.
