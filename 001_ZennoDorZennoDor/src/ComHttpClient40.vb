@@ -73,7 +73,7 @@ Public Class ComHttpClient40
     Public Property TimeoutSeconds As Integer Implements IHttpClient40.TimeoutSeconds
         Get
             ' Integer division, so the default 100000 ms reads back as 100.
-            Return CInt(requestTimeoutMs \ 1000)
+            Return requestTimeoutMs \ 1000
         End Get
         Set(value As Integer)
             If value <= 0 Then
